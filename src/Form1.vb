@@ -48,6 +48,7 @@ Public Class Form1
         If SimbriefUser = "" Then
             MessageBox.Show("Simbrief User not set. Please set your Simbrief User in the Sound.ini file.", "Simbrief", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Me.Close()
+            Exit Sub
         End If
         Me.Text = Headline
 
@@ -69,7 +70,7 @@ Public Class Form1
 
         TimerSpeach.Interval = 360000
 
-        If File.Exists(My.Application.Info.DirectoryPath & "\sound.log") Then File.Delete(My.Application.Info.DirectoryPath & "\sound.log")
+        If File.Exists(My.Application.Info.DirectoryPath & "\atcSound.log") Then File.Delete(My.Application.Info.DirectoryPath & "\atcSound.log")
         SchreibeLog("ATC Sound geladen")
 
         AudioDevice = Val(ini.WertLesen("Config", "SoundDevice", "", 1024))
