@@ -75,6 +75,12 @@ Public Class FormTests
                                        "0560 " & CLng((50.033306 - miles / 60) * 10001750 * 65536.0 * 65536 / 90), "0568 " & CLng(8.570456 / 360 * 2 ^ 64)})
     End Sub
 
+    Private Shared Sub AssertLink(form As Form1, connected As Boolean)
+        Assert.Equal(If(connected, "FSUIPC: connected.", "FSUIPC: disconnected."), form.Label1.Text)
+        Assert.Equal(Not connected, form.TimerConnection.Enabled)
+        Assert.Equal(connected, form.TimerSpeach.Enabled)
+    End Sub
+
     Private Shared Function Rendered(device As String) As Single()
         Dim samples(3) As Single
         Using reader As New WaveFileReader(Path.Combine(Path.GetTempPath(), device & ".wav"))
@@ -155,14 +161,11 @@ Public Class FormTests
     Public Sub ConnectionLoopWaitsForTheSimulator()
         Dim form = Start()
         Raise(form.TimerConnection, "OnTick")
-        Assert.Equal("FSUIPC: disconnected.", form.Label1.Text)
-        Assert.True(form.TimerConnection.Enabled)
+        AssertLink(form, False)
 
         Fly(1, 160)
         Raise(form.TimerConnection, "OnTick")
-        Assert.Equal("FSUIPC: connected.", form.Label1.Text)
-        Assert.False(form.TimerConnection.Enabled)
-        Assert.True(form.TimerSpeach.Enabled)
+        AssertLink(form, True)
     End Sub
 
     <Fact>
@@ -193,9 +196,7 @@ Public Class FormTests
 
         File.Delete(Simulator)
         Raise(form.TimerSpeach, "OnTick")
-        Assert.Equal("FSUIPC: disconnected.", form.Label1.Text)
-        Assert.True(form.TimerConnection.Enabled)
-        Assert.False(form.TimerSpeach.Enabled)
+        AssertLink(form, False)
     End Sub
 
     <Fact>

@@ -16,12 +16,10 @@ Public Module Program
                 Do While reader.ReadLine() <> ""
                 Loop
                 Dim plan = Path.Combine(args(1), url.Substring(url.IndexOf("username=") + 9) & ".xml")
+                Dim found = File.Exists(plan)
                 Dim writer As New StreamWriter(stream)
-                If File.Exists(plan) Then
-                    writer.Write("HTTP/1.1 200 OK" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & File.ReadAllText(plan))
-                Else
-                    writer.Write("HTTP/1.1 400 Bad Request" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & "<OFP><fetch><status>Error: Unknown UserID</status></fetch></OFP>")
-                End If
+                writer.Write(If(found, "HTTP/1.1 200 OK", "HTTP/1.1 400 Bad Request") & vbCrLf & "Connection: close" & vbCrLf & vbCrLf &
+                             If(found, File.ReadAllText(plan), "<OFP><fetch><status>Error: Unknown UserID</status></fetch></OFP>"))
                 writer.Flush()
             End Using
         Loop
