@@ -19,7 +19,7 @@ Public Class Form1
     ''' </summary>
     Public SpeechTimer As Integer = 60000 * Val(ini.WertLesen("Config", "SpeechTimer", "", 1024))
     Dim SimbriefUser As String = ini.WertLesen("Config", "SimbriefUser", "", 1024)
-    Public logging As Integer = ini.WertLesen("Config", "logging", "", 1024)
+    Public logging As Integer = Val(ini.WertLesen("Config", "logging", "", 1024))
 
     Dim Headline = "Cabin Sound V1.1"
     Private ReadOnly audioPlayer As New AudioPlayer()
@@ -81,8 +81,8 @@ Public Class Form1
             MessageBox.Show(String.Format("Das Audiogerät {0} wurde nicht gefunden.", AudioDevice), "Audio", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Else
             SchreibeLog("Soundkarte aktiviert: " & AudioDevice)
-            ReadSimbrief()
         End If
+        ReadSimbrief()
     End Sub
 
 

@@ -101,6 +101,8 @@ Public Class FormTests
         File.Delete(LogFile)
         Assert.Equal(0, Start("SoundVolume=-5" & vbLf & "logging=0").TrkVolume.Value)
         Assert.False(File.Exists(LogFile))
+        Start("logging=")
+        Assert.False(File.Exists(LogFile))
     End Sub
 
     <Fact>
@@ -117,7 +119,7 @@ Public Class FormTests
         File.Delete(LogFile)
         Start("SoundDevice=5")
         Assert.Equal({"Das Audiogerät 5 wurde nicht gefunden."}, messages)
-        Assert.DoesNotContain("Simbrief gelesen", LogText())
+        Assert.Contains("Simbrief gelesen", LogText())
     End Sub
 
     <Fact>
