@@ -158,11 +158,11 @@ Public Class Form1
             ' at most one sound per run.
             If IsOnGround.Value = 1 And FlightPhase.Value = 1 And simState.Value = 0 And Not Gate Then
                 If onBackLight.Value = 1 Or onBackLight.Value = 9 Then
-                    Dim accord As String = ZufallsWav(My.Application.Info.DirectoryPath & "\Preflight")
-                    audioPlayer.Play(accord)
+                    Dim soundFile As String = ZufallsWav(My.Application.Info.DirectoryPath & "\Preflight")
+                    audioPlayer.Play(soundFile)
                     Gate = True
                     SchreibeLog("Flightphase Gate")
-                    SchreibeLog("Sound: " & accord)
+                    SchreibeLog("Sound: " & soundFile)
                     ' After the gate sound the tick rate changes from the 360000 ms start value to
                     ' SpeechTimer. For example, 2 in the ini gives 120000 ms.
                     TimerSpeach.Interval = SpeechTimer
@@ -170,19 +170,19 @@ Public Class Form1
             End If
 
             If FlightPhase.Value = 4 And DistanceNM <= FirstDistance And Not Cruise Then
-                Dim accord As String = ZufallsWav(My.Application.Info.DirectoryPath & "\Cruise")
-                audioPlayer.Play(accord)
+                Dim soundFile As String = ZufallsWav(My.Application.Info.DirectoryPath & "\Cruise")
+                audioPlayer.Play(soundFile)
                 Cruise = True
                 SchreibeLog("Flightphase Cruise")
-                SchreibeLog("Sound: " & accord)
+                SchreibeLog("Sound: " & soundFile)
             End If
 
             If FlightPhase.Value = 6 And DistanceNM < 20 And Not Approach Then
-                Dim accord As String = ZufallsWav(My.Application.Info.DirectoryPath & "\Approach")
-                audioPlayer.Play(accord)
+                Dim soundFile As String = ZufallsWav(My.Application.Info.DirectoryPath & "\Approach")
+                audioPlayer.Play(soundFile)
                 Approach = True
                 SchreibeLog("Flightphase Approach")
-                SchreibeLog("Sound: " & accord)
+                SchreibeLog("Sound: " & soundFile)
             End If
         Catch ex As Exception
             ' Any failure in the tick, not only a lost FSUIPC link, stops speech and goes back to
