@@ -141,7 +141,7 @@ Public Class Form1
         Try
             ' Refreshes only the "LatLonPoint" group so the position is current before the
             ' distance is worked out. The plain offsets are read by the later Process call.
-            FSUIPC.FSUIPCConnection.Process("LatLonPoint")
+            FSUIPCConnection.Process("LatLonPoint")
             Dim PlayerPosition As New FsLatLonPoint(playerLat.Value, playerLon.Value)
             Dim DestinationPosition As New FsLatLonPoint(Val(AirportLat), Val(AirportLon))
 
@@ -252,8 +252,6 @@ Public Class Form1
     End Sub
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
-        Dim filePath As String = ""
-        filePath = ZufallsWav(My.Application.Info.DirectoryPath & "\Cruise")
-        audioPlayer.Play(filePath)
+        audioPlayer.Play(ZufallsWav(My.Application.Info.DirectoryPath & "\Cruise"))
     End Sub
 End Class
