@@ -56,10 +56,9 @@ Public Class Form1
         TrkVolume.Minimum = 0
         TrkVolume.Maximum = 100
 
-        ' TrackBar.Value throws outside Minimum to Maximum, so the stored value is clamped to 0 to
-        ' 100 first.
-        If AudioVolume < 0 Then AudioVolume = 0
-        If AudioVolume > 100 Then AudioVolume = 100
+        ' TrackBar.Value throws outside Minimum to Maximum, so the stored value is clamped first.
+        If AudioVolume < TrkVolume.Minimum Then AudioVolume = TrkVolume.Minimum
+        If AudioVolume > TrkVolume.Maximum Then AudioVolume = TrkVolume.Maximum
 
         TrkVolume.Value = AudioVolume
 
