@@ -43,7 +43,6 @@ Public Class Form1
     Dim Approach As Boolean = False
 
 
-    'Entry-points
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If SimbriefUser = "" Then
             MessageBox.Show("Simbrief User not set. Please set your Simbrief User in the Sound.ini file.", "Simbrief", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -85,7 +84,6 @@ Public Class Form1
     End Sub
 
 
-    'Component
     Private Sub cboAudioDevice_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboAudioDevice.SelectedIndexChanged
         Dim selectedIndex As Integer = deviceManager.GetSelectedDeviceIndex(cboAudioDevice)
         ' A negative index means nothing is selected, and the current device is kept.
@@ -103,7 +101,6 @@ Public Class Form1
         End Try
     End Sub
 
-    'Scrollbar
     Private Sub TrkVolume_Scroll(ByVal sender As Object, ByVal e As System.EventArgs) Handles TrkVolume.Scroll
         AudioVolume = TrkVolume.Value
         audioPlayer.Volume = AudioVolume / 100.0F
@@ -117,7 +114,6 @@ Public Class Form1
     End Sub
 
 
-    'TimerConnection
     Private Sub TimerConnection_Tick(sender As Object, e As EventArgs) Handles TimerConnection.Tick
         Try
             FSUIPCConnection.Open()
@@ -193,7 +189,6 @@ Public Class Form1
     End Sub
 
 
-    'Other
     Private Sub ReadSimbrief()
         Dim URL = "http://www.simbrief.com/api/xml.fetcher.php?username=" & SimbriefUser
 
